@@ -1,0 +1,24 @@
+Namespace My
+
+    <Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute(), _
+     Global.System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Editors.SettingsDesigner.SettingsSingleFileGenerator", "17.2.0.0"), _
+     Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)> _
+    Partial Friend NotInheritable Class MySettings
+        Inherits Global.System.Configuration.ApplicationSettingsBase
+
+        ''' <summary>
+        ''' Synchronized wraps the single shared instance so that reads and writes to settings from
+        ''' several threads are serialized.
+        ''' </summary>
+        Private Shared defaultInstance As MySettings = CType(Global.System.Configuration.ApplicationSettingsBase.Synchronized(New MySettings), MySettings)
+
+        ''' <summary>
+        ''' Every caller gets that same synchronized instance.
+        ''' </summary>
+        Public Shared ReadOnly Property [Default]() As MySettings
+            Get
+                Return defaultInstance
+            End Get
+        End Property
+    End Class
+End Namespace
