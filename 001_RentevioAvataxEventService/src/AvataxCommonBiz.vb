@@ -192,7 +192,7 @@ Public Class AvataxCommonBiz
             If Not foundOne Then
                 For i = 0 To pTargetDoc.Expenses.Count - 1
                     pTargetDoc.Expenses.SetCurrentLine(i)
-                    If String.Compare(pTargetDoc.Expenses.TaxCode.ToString.Trim.ToLower, taxCode) = 0 Then
+                    If String.Compare(pTargetDoc.Expenses.TaxCode.ToString.Trim, taxCode) = 0 Then
                         foundOne = True
                         Exit For
                     End If

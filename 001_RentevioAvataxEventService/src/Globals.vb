@@ -1,4 +1,23 @@
 Imports SAPbobsCOM
+Imports System.Runtime.InteropServices
+''' <summary>
+''' What the processing shares: the connected company, the query set that its server type takes, the retry limit
+''' and the one set of integration settings.
+''' </summary>
+Public Module Globals
+    Public oCompany As SAPbobsCOM.Company
+    Public DbRes As Resources.ResourceManager
+    Public maxRetries As Integer
+    Public avaSettings As New SettingsVO
+
+    ''' <summary>
+    ''' Hands a recordset or document back. Only a COM object holds a reference to release; any object is let go.
+    ''' </summary>
+    Public Sub Util_ReleaseObject(ByRef obj As Object)
+        If obj IsNot Nothing AndAlso Marshal.IsComObject(obj) Then Marshal.ReleaseComObject(obj)
+        obj = Nothing
+    End Sub
+End Module
 ''' <summary>
 ''' Holds the integration settings read by Load. Before the first Load, every string is Nothing
 ''' except accountURL, which starts as "", and every flag is False.

@@ -25,7 +25,7 @@ Public Class ProcessMessages
                 End If
             End If
 
-            AvataxSettings.Load()
+            Globals.avaSettings.Load()
             ' This must be set before GetQueueList, whose query embeds it. A missing or
             ' non-numeric setting throws into the outer Catch, so nothing is processed this run.
             Globals.maxRetries = Int32.Parse(ConfigurationManager.AppSettings("MaxRetries"))
