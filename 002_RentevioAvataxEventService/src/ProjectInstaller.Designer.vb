@@ -41,7 +41,6 @@
         '
         'EventLogInstaller1
         '
-        Me.EventLogInstaller1.CategoryCount = 0
         Me.EventLogInstaller1.CategoryResourceFile = Nothing
         Me.EventLogInstaller1.Log = "Rentevio"
         Me.EventLogInstaller1.MessageResourceFile = Nothing
