@@ -63,7 +63,7 @@ Public Class Documents
                         " WHERE ""DocEntry"" = @entry AND ""LineNum"" = " & CInt(row("LineNum")), columns.ConvertAll(Function(c) row(c)).ToArray())
             Else
                 row("LineNum") = Execute("SELECT COALESCE(MAX(""LineNum"") + 1, 0) FROM """ & table & """ WHERE ""DocEntry"" = @entry")
-                Execute("INSERT INTO """ & table & """ (""DocEntry"", ""LineNum"", """ & String.Join(""", """, columns) & """) VALUES (@entry, " & row("LineNum") & ", " &
+                Execute("INSERT INTO """ & table & """ (""DocEntry"", ""LineNum"", """ & String.Join(""", """, columns) & """) VALUES (@entry, " & CInt(row("LineNum")) & ", " &
                         String.Join(", ", columns.ConvertAll(Function(c) "@p" & columns.IndexOf(c))) & ")", columns.ConvertAll(Function(c) row(c)).ToArray())
             End If
         Next
