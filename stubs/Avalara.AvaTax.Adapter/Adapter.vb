@@ -93,7 +93,7 @@ Namespace TaxService
                 Return result
             End If
             Dim rates As New List(Of String())
-            For Each row In File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "AvaTaxRates.csv")).Skip(1)
+            For Each row In File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "AvaTaxRates.csv")).Where(Function(r) Not r.StartsWith("#")).Skip(1)
                 Dim cells = row.Split(","c)
                 If cells(0) = request.DestinationAddress.Country AndAlso cells(1) = request.DestinationAddress.Region Then rates.Add(cells)
             Next
