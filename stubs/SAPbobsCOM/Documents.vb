@@ -57,14 +57,16 @@ Public Class Documents
         For Each row In rows.Rows
             Dim columns As New List(Of String)(row.Keys)
             columns.Remove("DocEntry")
+            columns.Remove("LineNum")
+            Dim values = columns.ConvertAll(Function(c) row(c)).ToArray()
+            Dim parameters = columns.ConvertAll(Function(c) "@p" & columns.IndexOf(c))
             If row.ContainsKey("LineNum") Then
-                columns.Remove("LineNum")
-                Execute("UPDATE """ & table & """ SET " & String.Join(", ", columns.ConvertAll(Function(c) """" & c & """ = @p" & columns.IndexOf(c))) &
-                        " WHERE ""DocEntry"" = @entry AND ""LineNum"" = " & CInt(row("LineNum")), columns.ConvertAll(Function(c) row(c)).ToArray())
+                Execute("UPDATE """ & table & """ SET " & String.Join(", ", columns.ConvertAll(Function(c) """" & c & """ = " & parameters(columns.IndexOf(c)))) &
+                        " WHERE ""DocEntry"" = @entry AND ""LineNum"" = " & CInt(row("LineNum")), values)
             Else
                 row("LineNum") = Execute("SELECT COALESCE(MAX(""LineNum"") + 1, 0) FROM """ & table & """ WHERE ""DocEntry"" = @entry")
-                Execute("INSERT INTO """ & table & """ (""DocEntry"", ""LineNum"", """ & String.Join(""", """, columns) & """) VALUES (@entry, " & CInt(row("LineNum")) & ", " &
-                        String.Join(", ", columns.ConvertAll(Function(c) "@p" & columns.IndexOf(c))) & ")", columns.ConvertAll(Function(c) row(c)).ToArray())
+                Execute("INSERT INTO """ & table & """ (""DocEntry"", ""LineNum"", """ & String.Join(""", """, columns) & """) VALUES (@entry, " &
+                        CInt(row("LineNum")) & ", " & String.Join(", ", parameters) & ")", values)
             End If
         Next
     End Sub
