@@ -22,7 +22,9 @@ Public Class ServiceTests
         service = New HostedService
     End Sub
 
+    ''' <summary>Dispose leaves the service's timer running, so the service is stopped first.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
+        service.StopService()
         service.Dispose()
     End Sub
 
