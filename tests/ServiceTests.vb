@@ -37,9 +37,9 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub StartWithABadTimerIsLogged()
+    Public Sub StartWithABadTimerIsLoggedAndFails()
         SetSetting("timer", "soon")
-        service.StartService()
+        Assert.Throws(Of InvalidCastException)(Sub() service.StartService())
         Assert.Contains(Messages(), Function(m) m.StartsWith("Error on starting"))
         Assert.DoesNotContain("Service started", Messages())
     End Sub

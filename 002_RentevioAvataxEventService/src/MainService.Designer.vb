@@ -29,7 +29,7 @@ Partial Class MainService
         '
         'MainTimer
         '
-        Me.MainTimer.Enabled = True
+        Me.MainTimer.Enabled = False
         Me.MainTimer.Interval = 500
         '
         'myEventLog

@@ -9,7 +9,7 @@ Public Class MainService
         Try
             myEventLog.WriteEntry("Starting service...", EventLogEntryType.Information)
             ' The "timer" setting is the interval in milliseconds. If it cannot be read, the Catch
-            ' block logs the error.
+            ' block logs the error and the start fails.
             MainTimer.Interval = ConfigurationManager.AppSettings("timer")
             myEventLog.WriteEntry("Starting service......", EventLogEntryType.Information)
             MainTimer.Enabled = True
@@ -20,6 +20,7 @@ Public Class MainService
 
         Catch ex As Exception
             myEventLog.WriteEntry("Error on starting " & ex.Message & " // " & ex.Data.Values.ToString & "/-/" & ex.StackTrace, EventLogEntryType.Error)
+            Throw
 
         End Try
     End Sub
@@ -49,7 +50,7 @@ Public Class MainService
     ''' <summary>
     ''' The timer is stopped before processing so that a slow run cannot overlap the next tick. The
     ''' Finally block restarts it even when Process throws, so one failed run does not halt the
-    ''' service.
+    ''' service, but not once OnStop has cleared the processor.
     ''' </summary>
     Private Sub DoProcess()
         Try
@@ -62,8 +63,10 @@ Public Class MainService
             myEventLog.WriteEntry("Error on DoProcess " & ex.Message, EventLogEntryType.Error)
 
         Finally
-            MainTimer.Enabled = True
-            MainTimer.Start()
+            If oBiz IsNot Nothing Then
+                MainTimer.Enabled = True
+                MainTimer.Start()
+            End If
 
         End Try
     End Sub
