@@ -137,6 +137,7 @@ Public Class AvataxCommonBiz
             Return newAddress
         Catch ex As Exception
             Log.LogError("GetBpDefaultShipToAddress", ex)
+            succeed = False
             Return Nothing
         Finally
             Util_ReleaseObject(oRs)
