@@ -153,7 +153,7 @@ Public Class AvataxCommonBiz
         Dim sSql As String
         Try
             oRs = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            sSql = String.Format(DbRes.GetString("GetTaxAccountData"))
+            sSql = DbRes.GetString("GetTaxAccountData")
             oRs.DoQuery(sSql)
 
             If oRs.RecordCount < 1 Then
@@ -185,7 +185,7 @@ Public Class AvataxCommonBiz
             For i = 0 To pTargetDoc.Lines.Count - 1
                 ' TaxCode reads from the current line, so the cursor must be moved first.
                 pTargetDoc.Lines.SetCurrentLine(i)
-                If String.Compare(pTargetDoc.Lines.TaxCode.ToString.Trim, taxCode) = 0 Then
+                If String.Compare(pTargetDoc.Lines.TaxCode.Trim, taxCode) = 0 Then
                     foundOne = True
                     Exit For
                 End If
@@ -193,7 +193,7 @@ Public Class AvataxCommonBiz
             If Not foundOne Then
                 For i = 0 To pTargetDoc.Expenses.Count - 1
                     pTargetDoc.Expenses.SetCurrentLine(i)
-                    If String.Compare(pTargetDoc.Expenses.TaxCode.ToString.Trim, taxCode) = 0 Then
+                    If String.Compare(pTargetDoc.Expenses.TaxCode.Trim, taxCode) = 0 Then
                         foundOne = True
                         Exit For
                     End If

@@ -589,7 +589,7 @@ Public Class SettingsVO
         Try
             Dim freightsCodes As New Dictionary(Of String, Integer)
             rs = oCompany.GetBusinessObject(BoObjectTypes.BoRecordset)
-            sql = String.Format(Globals.DbRes.GetString("FreightsGet"))
+            sql = Globals.DbRes.GetString("FreightsGet")
 
             rs.DoQuery(sql)
 
