@@ -109,10 +109,10 @@ Public Class AvataxCommonBiz
 
 
     ''' <summary>
-    ''' Without a default ship-to row this returns Nothing and sets succeed to False. showStatusBar
+    ''' Without a default ship-to row this returns Nothing and sets succeed to False. logMissing
     ''' only decides whether that case is logged.
     ''' </summary>
-    Public Shared Function GetBpDefaultShipToAddress(cardCode As String, Optional ByVal showStatusBar As Boolean = True, Optional ByRef succeed As Boolean = True) As Address
+    Public Shared Function GetBpDefaultShipToAddress(cardCode As String, Optional ByVal logMissing As Boolean = True, Optional ByRef succeed As Boolean = True) As Address
         Dim newAddress As New Address
         Dim oRs As SAPbobsCOM.Recordset = Nothing
         Dim sSql As String
@@ -121,7 +121,7 @@ Public Class AvataxCommonBiz
             sSql = String.Format(DbRes.GetString("GetBPDefaultShipToAddress"), Replace(cardCode, "'", "''"))
             oRs.DoQuery(sSql)
             If oRs.RecordCount < 1 Then
-                If showStatusBar Then
+                If logMissing Then
                     Log.LogData(String.Format("BP {0} doesn't have a default ship-to address. Cannot load", cardCode), EventLogEntryType.Error)
                 End If
                 succeed = False
